@@ -1,6 +1,5 @@
-Imports System.Data.SqlClient
+﻿Imports System.Data.SqlClient
 Imports System.IO
-Imports System.Security.Cryptography
 Imports System.Text
 Imports Ionic.Zip
 
@@ -315,6 +314,19 @@ Module bosApplicationFunction
         End If
     End Function
     Public Sub EVAT_WriteSQLLogs(ByVal LogType As Int16, ByVal ThID As String, ByVal MerChantID As String, ByVal LogInfo As String, ByVal LogOID As String)
+        Try
+            Using cn As New SqlConnection(Funtion.strCn_EVAT), cmd As New SqlCommand("insert into Evat_SQLLogs (LogType, ThID, MerchantID, LogInfo, LogOID, LogDate) values (@LogType, @ThID, @MerchantID, @LogInfo, @LogOID, getdate())", cn)
+                cmd.Parameters.AddWithValue("@LogType", LogType)
+                cmd.Parameters.AddWithValue("@ThID", ThID)
+                cmd.Parameters.AddWithValue("@MerchantID", MerChantID)
+                cmd.Parameters.AddWithValue("@LogInfo", LogInfo)
+                cmd.Parameters.AddWithValue("@LogOID", LogOID)
+                cn.Open()
+                cmd.ExecuteNonQuery()
+            End Using
+        Catch ex As Exception
+            WriteLogs(False, "EVAT_WriteSQLLogs", LogOID & " - " & ex.Message, CreateLogFile(Util.LogType.SQL), False)
+        End Try
     End Sub
 
     ''' <summary>
@@ -1885,6 +1897,140 @@ Module bosApplicationFunction
             Return ex.Message
         End Try
 
+    End Function
+
+    Public Sub DirExistsFolder(ByVal folderPath As String)
+        If Not Directory.Exists(folderPath) Then Directory.CreateDirectory(folderPath)
+    End Sub
+
+    ''' <summary>
+    ''' Zips one file under its own name; a blank password means none.
+    ''' </summary>
+    Public Sub CompressFile(ByVal fileToZip As String, ByVal zipPath As String, ByVal password As String)
+        Using zip As New ZipFile()
+            If password <> "" Then zip.Password = password
+            zip.AddFile(fileToZip, "")
+            zip.Save(zipPath)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Extracts every entry beside the zip, overwriting files already there.
+    ''' </summary>
+    Public Sub ExtractZipFile(ByVal zipPath As String, ByVal password As String)
+        Using zip As ZipFile = ZipFile.Read(zipPath)
+            If password <> "" Then zip.Password = password
+            zip.ExtractAll(Path.GetDirectoryName(Path.GetFullPath(zipPath)), ExtractExistingFileAction.OverwriteSilently)
+        End Using
+    End Sub
+
+    Private Function FtpRequest(ByVal url As String, ByVal method As String, ByVal user As String, ByVal password As String) As Net.FtpWebRequest
+        Dim request As Net.FtpWebRequest = CType(Net.WebRequest.Create(New Uri(url)), Net.FtpWebRequest)
+        request.Credentials = New Net.NetworkCredential(user, password)
+        request.Method = method
+        request.UseBinary = True
+        Return request
+    End Function
+
+    ''' <summary>
+    ''' Downloads url/fileName from FTP into localFolder. A failure throws, and no file is written.
+    ''' </summary>
+    Public Sub Download(ByVal localFolder As String, ByVal fileName As String, ByVal url As String, ByVal user As String, ByVal password As String)
+        Using response As Net.WebResponse = FtpRequest(UrlCombineLib.UrlCombine.Combine(url, fileName), Net.WebRequestMethods.Ftp.DownloadFile, user, password).GetResponse()
+            DirExistsFolder(localFolder)
+            Using source As Stream = response.GetResponseStream(), target As New FileStream(Path.Combine(localFolder, fileName), FileMode.Create)
+                source.CopyTo(target)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Downloads every file of an FTP folder into localFolder; False on any failure.
+    ''' </summary>
+    Public Function DownloadAll(ByVal user As String, ByVal password As String, ByVal url As String, ByVal localFolder As String) As Boolean
+        Try
+            Dim names As New List(Of String)
+            Using response As Net.WebResponse = FtpRequest(url, Net.WebRequestMethods.Ftp.ListDirectory, user, password).GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                Do While reader.Peek() >= 0
+                    Dim name As String = Path.GetFileName(reader.ReadLine().Trim())
+                    If name <> "" Then names.Add(name)
+                Loop
+            End Using
+            For Each name In names
+                Download(localFolder, name, url, user, password)
+            Next
+            Return True
+        Catch ex As Exception
+            WriteLogs(False, "DownloadAll", url & " - " & ex.Message, CreateLogFile(LogType.ERROR), False)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Queues the buyer's mail on a background thread. request is "oid~cnEVAT~cnPVAT"; the mail is
+    ''' tried up to tries times while EVAT_MailSend returns False.
+    ''' </summary>
+    Public Sub RequestToMailProcess(ByVal request As String, ByVal tries As Integer)
+        Dim parts() As String = request.Split("~"c)
+        Dim worker As New Threading.Thread(
+            Sub()
+                For attempt As Integer = 1 To tries
+                    Try
+                        If EVAT_MailSend(parts(0), "", False, parts(1), parts(2)) Then Exit For
+                    Catch ex As Exception
+                        WriteLogs(False, "RequestToMailProcess", parts(0) & " - " & ex.Message, CreateLogFile(LogType.ERROR), False)
+                    End Try
+                Next
+            End Sub)
+        worker.IsBackground = True
+        worker.Start()
+    End Sub
+
+    Private Sub AddAddresses(ByVal addresses As Net.Mail.MailAddressCollection, ByVal list As String, Optional ByVal displayName As String = "")
+        For Each address As String In retString(list).Replace(",", ";").Split(";"c)
+            If address.Trim() <> "" Then addresses.Add(New Net.Mail.MailAddress(address.Trim(), displayName, Encoding.UTF8))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Sends the invoice mail over SMTP, from senderEmail (user when blank). It attaches the given
+    ''' files and, when fileStore is set, the signed data and template files in it. False and a log
+    ''' line on error.
+    ''' </summary>
+    Public Function SendMail_System(ByVal toEmail As String, ByVal toName As String, ByVal fromName As String, ByVal subject As String, ByVal body As String,
+                                    ByVal user As String, ByVal password As String, ByVal ssl As Boolean, ByVal port As Integer, ByVal server As String,
+                                    ByVal isHtml As Boolean, ByVal fileStore As String, ByVal attachments As String(), ByVal oid As String,
+                                    ByVal senderEmail As String, ByVal cc As String, ByVal bcc As String, Optional ByVal strCn As String = "") As Boolean
+        Try
+            Using message As New Net.Mail.MailMessage()
+                message.From = New Net.Mail.MailAddress(If(retString(senderEmail).Trim() = "", user, senderEmail), fromName, Encoding.UTF8)
+                AddAddresses(message.To, toEmail, toName)
+                AddAddresses(message.CC, cc)
+                AddAddresses(message.Bcc, bcc)
+                message.Subject = subject
+                message.SubjectEncoding = Encoding.UTF8
+                message.Body = body
+                message.BodyEncoding = Encoding.UTF8
+                message.IsBodyHtml = isHtml
+                Dim files As New List(Of String)
+                If attachments IsNot Nothing Then files.AddRange(attachments)
+                If retString(fileStore) <> "" AndAlso Directory.Exists(fileStore) Then
+                    files.AddRange(Directory.GetFiles(fileStore).Where(Function(f) f.EndsWith("signed.xml") OrElse f.EndsWith("signed.xslt")))
+                End If
+                For Each f In files
+                    If File.Exists(f) Then message.Attachments.Add(New Net.Mail.Attachment(f))
+                Next
+                Using client As New Net.Mail.SmtpClient(server, port)
+                    client.EnableSsl = ssl
+                    If retString(user) <> "" Then client.Credentials = New Net.NetworkCredential(user, password)
+                    client.Send(message)
+                End Using
+            End Using
+            Return True
+        Catch ex As Exception
+            WriteLogs(False, "SendMail_System", oid & " - " & toEmail & " - " & ex.Message, CreateLogFile(LogType.ERROR), False)
+            Return False
+        End Try
     End Function
 
     ' Escapes a text value for use inside a quoted SQL literal
