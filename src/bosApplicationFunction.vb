@@ -1107,7 +1107,7 @@ Module bosApplicationFunction
                                 ' InvcDC_By collects adjusting invoice codes separated by ";". An
                                 ' empty value becomes "0000456", and "0000123" becomes
                                 ' "0000123;0000456".
-                                sql = "Update Evat_Sample_Range set SampleActive = 1, Invc_IsDC = 1, InvcDC_By= Case when Isnull(InvcDC_By, '') <> '' then  InvcDC_By + ';' else '' end  + '" & SqlQuote(_invc_Code) & "', Invc_DescripDC = N'" & SqlQuote(_Descrip) & "' where SampleID = '" & SqlQuote(_RefInvcSampleID) & "' and SampleNo = '" & SqlQuote(_RefInvcCode) & "'" & vbCr
+                                sql = "Update Evat_Sample_Range set SampleActive = 1, Invc_IsDC = 1, InvcDC_By= Case when Isnull(InvcDC_By, '') <> '' then  InvcDC_By + ';' else '' end  + '" & SqlQuote(pInvoice.Evat_InvcCode) & "', Invc_DescripDC = N'" & SqlQuote(_Descrip) & "' where SampleID = '" & SqlQuote(_RefInvcSampleID) & "' and SampleNo = '" & SqlQuote(_RefInvcCode) & "'" & vbCr
                                 ConnectSQL_SR.setData(sql, Funtion.strCn_EVAT, True)
                             End If
 

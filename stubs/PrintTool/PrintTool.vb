@@ -12,7 +12,8 @@ Module PrintTool
             Console.Error.WriteLine(If(file = "", "gsbatchprint: no file given (-F)", "gsbatchprint: file not found: " & file))
             Return 1
         End If
-        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
+        ' The program starts it as folder\gsbatchprint64, which Mono hands on with the backslash.
+        Dim dir As String = Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location.Replace("\"c, "/"c))
         IO.File.AppendAllText(Path.Combine(dir, "printjobs.log"),
             String.Join("|", get1("-P"), get1("-O"), get1("-N"), file, get1("-I")) & Environment.NewLine)
         Directory.CreateDirectory(Path.Combine(dir, "printed"))
