@@ -811,6 +811,8 @@ Module bosApplicationFunction
 
                 Dim fileStoreXslt = IO.Path.Combine(IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "EVAT", "Template")
                 Dim signedXslt = IO.Path.Combine(fileStoreXslt, pInvoice.Evat_XsltFile)
+                DirExistsFolder(fileStoreXslt)
+                DirExistsFolder(IO.Path.GetDirectoryName(_InvoiceXmlTempPreview))
 
                 'could downloaded if failure :)
                 If Not File.Exists(signedXslt) Then
@@ -1929,6 +1931,7 @@ Module bosApplicationFunction
         request.Credentials = New Net.NetworkCredential(user, password)
         request.Method = method
         request.UseBinary = True
+        request.KeepAlive = False
         Return request
     End Function
 
@@ -2017,8 +2020,9 @@ Module bosApplicationFunction
                 If retString(fileStore) <> "" AndAlso Directory.Exists(fileStore) Then
                     files.AddRange(Directory.GetFiles(fileStore).Where(Function(f) f.EndsWith("signed.xml") OrElse f.EndsWith("signed.xslt")))
                 End If
+                ' Read into memory, so no file stays open after the mail is sent.
                 For Each f In files
-                    If File.Exists(f) Then message.Attachments.Add(New Net.Mail.Attachment(f))
+                    If File.Exists(f) Then message.Attachments.Add(New Net.Mail.Attachment(New MemoryStream(File.ReadAllBytes(f)), Path.GetFileName(f)))
                 Next
                 Using client As New Net.Mail.SmtpClient(server, port)
                     client.EnableSsl = ssl

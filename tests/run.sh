@@ -36,7 +36,7 @@ cert expired 0311112222 30 2020-01-01
 # Servers, on 127.0.0.1 only.
 export GARLAREN_SQL="127.0.0.1,14330" GARLAREN_FTP="ftp://127.0.0.1:2121" GARLAREN_SMTP_PORT=2525
 export GARLAREN_FTP_ROOT=$run/ftp GARLAREN_MAIL_DIR=$run/mail
-mkdir -p "$GARLAREN_FTP_ROOT" "$run/sql"
+mkdir -p "$GARLAREN_FTP_ROOT" "$run/sql" "$GARLAREN_MAIL_DIR"/{cur,new,tmp}
 mono stubs/SqlServer/bin/SqlServer.exe 14330 "$run/sql" > "$run/sql.log" 2>&1 & pids+=($!)
 /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -d "$GARLAREN_FTP_ROOT" -u garla -P garla -w > "$run/ftp.log" 2>&1 & pids+=($!)
 /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$GARLAREN_MAIL_DIR" > "$run/smtp.log" 2>&1 & pids+=($!)
