@@ -56,9 +56,8 @@ Public Class SignTokenEx
 
     ''' <summary>
     ''' Shows Evat_TokenSelect for taxNumber and keeps the certificate chosen there; False when
-    ''' none is chosen or taxNumber has no certificate. Outside the
-    ''' sample's system-test window (isSystemTest False) a certificate outside its validity dates is
-    ''' refused.
+    ''' none is chosen or taxNumber has no certificate. Outside the sample's system-test window
+    ''' (isSystemTest False) a certificate outside its validity dates is refused.
     ''' </summary>
     Public Function SelectTokenForMerchant(taxNumber As String, merchantID As String, isSystemTest As Boolean, tokenPin As String) As Boolean
         _certificate = Nothing
