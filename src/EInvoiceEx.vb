@@ -32,7 +32,12 @@ Public Class EInvoiceEx
     Public Evat_InvoiceHtml As String = ""
     ' The stored zip of the signed XML, or Nothing.
     Public Evat_InvcContent As Byte() = Nothing
-    Public Evat_FileNameHtml As String = ""
+    ' The signed HTML's file name, as EVAT_Sign names it from the current code.
+    Public ReadOnly Property Evat_FileNameHtml As String
+        Get
+            Return CreateStoreName() & "signed.html"
+        End Get
+    End Property
     Public PrivateCode As String = ""
     Public IsSigned As Boolean = False
     Public status As InvStatus = InvStatus.RAW
@@ -88,7 +93,6 @@ Public Class EInvoiceEx
             .Evat_BCCMail = field("BCCMail")
         End With
         items = If(ds.Tables.Count > 1, ds.Tables(1), Nothing)
-        Evat_FileNameHtml = CreateStoreName() & "signed.html"
         Return True
     End Function
 

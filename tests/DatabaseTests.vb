@@ -33,6 +33,7 @@ Public Class DatabaseTests
         Assert.Contains("<Status>PREPARE</Status>", xml)
         Assert.Contains("<ItemName>Giấy A4</ItemName>", xml)
         Assert.True(SignedAs(StoredXml("S" & id, "PVAT", "Evat_Public where SampleID"), "seller"))
+        Assert.Equal("AA26E_0000001_O" & id & "signed.html", Query("select LinkHtml from Evat_Public where SampleID = 'S" & id & "'", "PVAT")("LinkHtml"))
         Dim store As String = Path.Combine(ProgramFolder, "EVAT", "C" & id, "S" & id, "AA26E_0000001_O" & id)
         Assert.True(File.Exists(Path.Combine(store, "AA26E_0000001_O" & id & "signed.xml")))
         Assert.False(File.Exists(Path.Combine(store, "AA26E_0000001_O" & id & ".xml")))
