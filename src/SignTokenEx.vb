@@ -63,13 +63,13 @@ Public Class SignTokenEx
         _certificate = Nothing
         Funtion.selectedTokenSerialNumber = ""
         ' With no certificate of taxNumber the dialog would end the program, so none is shown.
-        If GetAllTokenOfMerchant(taxNumber) Is Nothing Then Return False
+        Dim certificates As X509Certificate2Collection = GetAllTokenOfMerchant(taxNumber)
+        If certificates Is Nothing Then Return False
         Using dialog As New Evat_TokenSelect
             dialog._CustomerTaxCode = taxNumber
             dialog.ShowDialog()
         End Using
-        If Funtion.selectedTokenSerialNumber = "" Then Return False
-        For Each x As X509Certificate2 In StoreCertificates()
+        For Each x As X509Certificate2 In certificates
             If x.SerialNumber = Funtion.selectedTokenSerialNumber Then
                 If Not isSystemTest AndAlso (Now < x.NotBefore OrElse Now > x.NotAfter) Then Return False
                 _certificate = x

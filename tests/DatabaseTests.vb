@@ -14,7 +14,7 @@ Public Class DatabaseTests
 
     ' The XML that the stored content of an invoice unzips to.
     Private Function StoredXml(oid As String, Optional database As String = "EVAT", Optional table As String = "Evat_Invoices where OID") As String
-        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim folder As String = NewFolder()
         File.WriteAllBytes(Path.Combine(folder, "c.zip"), Query("select InvcContent from " & table & " = '" & oid & "'", database)("InvcContent"))
         ExtractZipFile(Path.Combine(folder, "c.zip"), "")
         Return File.ReadAllText(Directory.GetFiles(folder, "*.xml").Single())
@@ -89,7 +89,7 @@ Public Class DatabaseTests
         Dim invoice As New EInvoiceEx
         invoice.LoadInvoice(ds)
         ConnectSQL_SR.setData("delete from Evat_Sample_Content where SampleID = 'S" & id & "'", Funtion.strCn_PVAT, True)
-        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim folder As String = NewFolder()
         Dim xml As String = Path.Combine(folder, invoice.CreateStoreName() & "signed.xml"), xslt As String = Path.ChangeExtension(xml, ".xslt")
         EVAT_Content(xslt, xml, invoice)
         Assert.Contains("data-bg=""BG"" data-logo=""LOGO""", File.ReadAllText(xslt))

@@ -44,7 +44,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub OpenFile_FindsTheTemplateByNameAndHandsBothOn()
-        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName & "/"
+        Dim folder As String = NewFolder() & "/"
         File.WriteAllText(folder & "hd1.xml", "<Invoice/>")
         File.WriteAllText(folder & "hd1.xslt", "")
         File.WriteAllText(folder & "hd2.xml", "<Invoice/>")

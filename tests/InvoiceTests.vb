@@ -44,7 +44,7 @@ Public Class InvoiceTests
 
     <Fact>
     Public Sub CreateXMLData_ThenGenHtml_ShowsTheInvoiceThroughItsTemplate()
-        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim folder As String = NewFolder()
         File.WriteAllText(Path.Combine(folder, "mau.xslt"), Template)
         Dim invoice As New EInvoiceEx
         invoice.LoadInvoice(InvoiceData())

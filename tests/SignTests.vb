@@ -1,5 +1,5 @@
 Public Class SignTests
-    Private ReadOnly folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+    Private ReadOnly folder As String = NewFolder()
 
     <Fact>
     Public Sub SignXMLFile_SignsAsSellerWithTheChosenCertificate()

@@ -24,6 +24,10 @@ Module TestSupport
         Funtion.strCn_PVAT = Connection("PVAT")
     End Sub
 
+    Public Function NewFolder() As String
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+    End Function
+
     Public Function SerialOf(taxCode As String) As String
         Return New SignTokenEx().GetAllTokenOfMerchant(taxCode)(0).SerialNumber
     End Function
