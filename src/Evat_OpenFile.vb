@@ -21,6 +21,7 @@ Public Class Evat_OpenFile
             ' "C:\inv\a.xml" gives "C:\inv\".
             Dim path As String = op.FileName.Replace(xmlfile, "")
             Dim arr = System.IO.Directory.GetFiles(path)
+            txtXsltFile.Text = ""
             For Each file In arr
                 ' Any .xslt file whose path contains the data file's name minus ".xml" counts as
                 ' its template, so "a.xml" matches both "a.xslt" and "a_v2.xslt". When several

@@ -55,6 +55,11 @@ Public Class DialogTests
             dialog.Show()
             Assert.False(dialog.PanelSelectXslt.Visible)
 
+            PickFile(folder & "hd1.xml")
+            dialog.btnSelectXML.PerformClick()
+            Assert.Equal(folder & "hd1.xslt", dialog.txtXsltFile.Text)
+            Assert.False(dialog.PanelSelectXslt.Visible)
+
             PickFile(folder & "hd2.xml")
             dialog.btnSelectXML.PerformClick()
             Assert.Equal(folder & "hd2.xml", dialog.txtXMLFile.Text)
