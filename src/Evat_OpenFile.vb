@@ -23,10 +23,10 @@ Public Class Evat_OpenFile
             Dim arr = System.IO.Directory.GetFiles(path)
             txtXsltFile.Text = ""
             For Each file In arr
-                ' Any .xslt file whose path contains the data file's name minus ".xml" counts as
+                ' Any .xslt file whose path contains the data file's name minus its extension counts as
                 ' its template, so "a.xml" matches both "a.xslt" and "a_v2.xslt". When several
                 ' match, the last one listed wins.
-                If file.Contains(xmlfile.Replace(".xml", "")) And IO.Path.GetExtension(file).ToUpper = ".XSLT" Then
+                If file.Contains(IO.Path.GetFileNameWithoutExtension(xmlfile)) And IO.Path.GetExtension(file).ToUpper = ".XSLT" Then
                     txtXsltFile.Text = file
                 End If
             Next

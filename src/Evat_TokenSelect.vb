@@ -14,6 +14,10 @@ Public Class Evat_TokenSelect
     Private _isDoubleClick As Boolean = False
     Private _notAfterDate As DateTime = DateTime.Now
     Private Sub Cmd_Close_Click(sender As Object, e As EventArgs) Handles Cmd_Close.Click
+        ' Closing without choosing hands back no certificate, even the row selected on load.
+        _selectedToken = Nothing
+        _taxCode = ""
+        Funtion.selectedTokenSerialNumber = ""
         Close()
     End Sub
 
@@ -113,9 +117,10 @@ Public Class Evat_TokenSelect
 
                         'xu ly lay ma so thue
                         Dim arr_sub As String() = row("SubjectToken").ToString().Split(",")
+                        _taxCode = ""
                         For Each s As String In arr_sub
                             ' Example: the part "UID=MST:0101234567" gives "0101234567". If no
-                            ' part matches, _taxCode keeps its earlier value.
+                            ' part matches, _taxCode stays empty.
                             If s.Contains("=MST:") Then 'taxcodeinfo
                                 _taxCode = s.Trim().Split(":")(1).Trim()
                             End If

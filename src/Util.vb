@@ -121,7 +121,7 @@ Module Util
     Public Function IsValidEmailAddress(email As String) As Boolean
         If String.IsNullOrWhiteSpace(email) Then Return False
         If email.Contains(";") Or email.Contains(",") Then
-            Return IsValidEmailAddress(email.Replace(",", ";").Split(";"))
+            Return IsValidEmailAddress(email.Replace(",", ";").Split({";"c}, StringSplitOptions.RemoveEmptyEntries))
         Else
             Try
                 Dim addr As New MailAddress(email)
@@ -149,7 +149,7 @@ Module Util
         input = input.Replace("-", "").Replace("_", "").Replace(" ", "")
         If input.Length <> 10 And input.Length <> 13 Then Return False
         Dim n As Double = 0
-        If Double.TryParse(input, n) Then
+        If Regex.IsMatch(input, "^[0-9]+$") Then
             Return True
         Else
             Return False
@@ -162,7 +162,7 @@ Module Util
         If Not IO.File.Exists(f) Then Return String.Empty
         Dim lns = File.ReadAllLines(f)
         For Each ln In lns
-            Dim data = ln.Split("=")
+            Dim data = ln.Split({"="c}, 2)
             If data.Length > 1 Then
                 If data(0).ToLower = key.ToLower Then Return data(1)
             End If
@@ -176,14 +176,17 @@ Module Util
             IO.File.WriteAllText(f, key & "=" & value)
         Else
             Dim lns = File.ReadAllLines(f)
+            Dim found As Boolean = False
             For idx As Int16 = 0 To lns.Length - 1
                 Dim data = lns(idx).Split("=")
                 If data.Length > 1 Then
                     If data(0).ToLower = key.ToLower Then
                         lns(idx) = key & "=" & value
+                        found = True
                     End If
                 End If
             Next
+            If Not found Then lns = lns.Concat({key & "=" & value}).ToArray()
             IO.File.WriteAllLines(f, lns)
         End If
     End Sub
@@ -368,8 +371,8 @@ Module Util
         Return rValue
     End Function
 
-    Public Function retBoolean(ByVal ValStr) As Double
-        'PURPOSE : RETURN SAFE STRING NUMERIC DATA IF DBNULL OR INVALID VALUE
+    Public Function retBoolean(ByVal ValStr) As Boolean
+        'PURPOSE : RETURN SAFE BOOLEAN DATA IF DBNULL OR INVALID VALUE
         'INPUT : STRING VALUE, DEFAULT STRING INPUT VALUE
         'OUTPUT : CLEAN STRING VALUE OR DEFAULT STR INPUT
         Dim rValue As Boolean = False
@@ -383,7 +386,7 @@ Module Util
                     rValue = False
                 Else
                     If IsNumeric(ValStr) = False Then
-                        rValue = False
+                        Boolean.TryParse(ValStr.ToString, rValue)
                     Else
                         rValue = CBool(ValStr)
                     End If

@@ -291,7 +291,7 @@ Module bosApplicationFunction
         'Convert cho Sample mới, lấy thông tin hóa đơn cũ (hóa đơn này được được SẢY RA TỪ)
 
         Dim ds As DataSet = ConnectSQL_SR.getDataDs("exec GetInforVAT '" & SqlQuote(_OID) & "'", Funtion.strCn_EVAT, True)
-        If ds Is Nothing OrElse ds.Tables.Count = 0 Then
+        If ds Is Nothing OrElse ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0 Then
             Return False
         End If
 
@@ -487,7 +487,7 @@ Module bosApplicationFunction
         Dim _Cmpn_ID As String = ""
 
         Dim ds As DataSet = ConnectSQL_SR.getDataDs("exec GetInforVAT '" & SqlQuote(oid) & "'", Funtion.strCn_EVAT, True)
-        If ds Is Nothing OrElse ds.Tables.Count = 0 Then
+        If ds Is Nothing OrElse ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0 Then
             Return RST
         End If
         _Sample_ID = retString(ds.Tables(0).Rows(0)("SampleID"))
@@ -705,7 +705,7 @@ Module bosApplicationFunction
 
         Dim ds As DataSet = ConnectSQL_SR.getDataDs("exec GetInforVAT '" & SqlQuote(_OID) & "'", pStrCn_EVAT, True)
 
-        If ds Is Nothing OrElse ds.Tables.Count = 0 Then
+        If ds Is Nothing OrElse ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0 Then
             Return False
         End If
 
@@ -816,12 +816,13 @@ Module bosApplicationFunction
 
                 'could downloaded if failure :)
                 If Not File.Exists(signedXslt) Then
-                    ' The template is fetched only when missing. File.Copy below throws if it is
-                    ' still absent.
-                    EVAT_TemplateExecute(pInvoice, signedXslt)
+                    ' The template is fetched only when missing, and filled into the preview
+                    ' copy, so the shared Template folder never holds this merchant's background
+                    ' and logo.
+                    EVAT_TemplateExecute(pInvoice, _Path2TempXslt)
+                Else
+                    File.Copy(IO.Path.Combine(fileStoreXslt, pInvoice.Evat_XsltFile), _Path2TempXslt, True)
                 End If
-
-                File.Copy(IO.Path.Combine(fileStoreXslt, pInvoice.Evat_XsltFile), _Path2TempXslt, True)
                 _Title = "HÓA ĐƠN XEM TRƯỚC - " & pInvoice.MerchantInfo.Evat_MerchantName
                 pInvoice.CreateXMLData(_InvoiceXmlTempPreview, fileStoreXslt, EInvoiceEx.InvStatus.RAW)
 
@@ -1117,7 +1118,7 @@ Module bosApplicationFunction
                         ' cancelled by re-signing it with the same token.
                         Case 4 ' đây là hủy hóa đơn
                             WriteLogs(False, "bosApplicationFunction | SignInvoice | " & oid, "YEU CAU HUY HD CŨ (BỊ HÓA DON HIEN TAI THAY THẾ)", CreateLogFile(LogType.INFO), False)
-                            EVAT_Replace(_RefInvcOID, _RefInvcCode, _RefInvcSign, _RefInvcDate, _RefInvcSampleID, _Descrip, _RefInvcOuter, signerToken)
+                            If Not EVAT_Replace(_RefInvcOID, _RefInvcCode, _RefInvcSign, _RefInvcDate, _RefInvcSampleID, _Descrip, _RefInvcOuter, signerToken) Then IsSignedSuccess = False
                     End Select
                 Catch ex As Exception
                     WriteLogs(False, "bosApplicationFunction | SignInvoice | " & oid, ex.Message, CreateLogFile(LogType.ERROR), False)
@@ -1181,9 +1182,9 @@ Module bosApplicationFunction
     End Sub
 
     ''' <summary>
-    ''' Publishes to the two databases independently, each write in its own Try. A failure in EVAT
-    ''' is logged and PVAT is still written, so the two can diverge. The caller's SQL is prepended
-    ''' to the EVAT batch only.
+    ''' Publishes to the two databases, each write in its own Try. A failure in EVAT is logged and
+    ''' thrown to the caller before PVAT is written; a failure in PVAT is only logged. The caller's
+    ''' SQL is prepended to the EVAT batch only.
     ''' </summary>
     Public Sub EVAT_ContentPublic(ByVal invoice As EInvoiceEx, Optional ByVal _strSql As String = "", Optional ByVal tokenSerial As String = "")
         'Update content
@@ -1208,6 +1209,7 @@ Module bosApplicationFunction
 
         Catch ex As Exception
             WriteLogs(False, "EVAT_ContentPublic", invoice.OID & "-> FAIL" & vbCrLf & ex.Message, CreateLogFile(LogType.ERROR), False)
+            Throw
         End Try
         Try
 
@@ -1302,12 +1304,12 @@ Module bosApplicationFunction
         Dim VietChuoi() As String
         Dim KoDauChuoi() As String
         ' VietChuoi and KoDauChuoi are parallel: group z maps to KoDauChuoi(z), so both must keep
-        ' 14 entries in the same order. The first group containing the character wins, "Đ" maps to
-        ' itself and only "đ" becomes "d".
+        ' 14 entries in the same order. The first group containing the character wins, so "Đ"
+        ' becomes "D" and "đ" becomes "d".
         VietChuoi = {"aàáảãạăằắẳẵặâầấẩẫậ", "AÀÁẢÃẠĂẰẮẲẴẶÂẦẤẨẪẬ", "ÒÒÓỎÕỌÔỒỐỔỖỘƠỜỚỞỠỢ", "EÈÉẺẼẸÊỀẾỂỄỆ", "UÙÚỦŨỤƯỪỨỬỮỰ",
         "IÌÍỈĨỊ", "YỲÝỶỸỴ", "Đ", "oòóỏõọôồốổỗộơờớởỡợ", "eèéẻẽẹêềếểễệ", "uùúủũụưừứửữự", "iìíỉĩị", "yỳýỷỹỵ", "đ"} '14 nhom
 
-        KoDauChuoi = {"a", "A", "O", "E", "U", "I", "Y", "Đ", "o", "e", "u", "i", "y", "d"}
+        KoDauChuoi = {"a", "A", "O", "E", "U", "I", "Y", "D", "o", "e", "u", "i", "y", "d"}
 
         Dim TTemp As String = mystr
         Dim TViet As String = ""

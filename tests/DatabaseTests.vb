@@ -52,6 +52,11 @@ Public Class DatabaseTests
         Assert.True(EVAT_Sign("O" & replacing, token))
         Assert.True(Query("select Invc_IsDelete from Evat_Invoices where OID = 'O" & id & "'")("Invc_IsDelete"))
         Assert.Contains("<Status>CANCELED</Status>", StoredXml("O" & id))
+
+        ' A replaced invoice that cannot be cancelled fails the signing.
+        Dim orphan As String = SeedInvoice()
+        ConnectSQL_SR.setData("update Evat_Invoices set RefInvcType = 4, RefInvcOID = 'none' where OID = 'O" & orphan & "'", Funtion.strCn_EVAT, True)
+        Assert.False(EVAT_Sign("O" & orphan, token))
     End Sub
 
     <Fact>
@@ -99,11 +104,11 @@ Public Class DatabaseTests
         Assert.Contains("<td>Bút bi</td><td>33000</td>", invoice.Evat_InvoiceHtml)
         Assert.Equal(invoice.Evat_InvoiceHtml, File.ReadAllText(Path.ChangeExtension(xml, ".html")))
 
-        ' A failing EVAT write is logged, and PVAT is still written.
+        ' A failing EVAT write reaches the caller, and PVAT is not written.
         invoice.Evat_InvcCode = "0000099"
-        EVAT_ContentPublic(invoice, "update NoSuchTable set x = 1", "")
+        Assert.Throws(Of SqlClient.SqlException)(Sub() EVAT_ContentPublic(invoice, "update NoSuchTable set x = 1", ""))
         Assert.Equal("0000001", Query("select InvcCode from Evat_Invoices where OID = 'O" & id & "'")("InvcCode"))
-        Assert.Equal(1L, CLng(Query("select count(*) as n from Evat_Public where SampleID = 'S" & id & "' and InvcCode = '0000099'", "PVAT")("n")))
+        Assert.Equal(0L, CLng(Query("select count(*) as n from Evat_Public where SampleID = 'S" & id & "' and InvcCode = '0000099'", "PVAT")("n")))
     End Sub
 
     <Fact>

@@ -101,5 +101,12 @@ Public Class DialogTests
             Assert.Equal(ExpiredTax, dialog._taxCode)
             Assert.Equal(SerialOf(ExpiredTax), Funtion.selectedTokenSerialNumber)
         End Using
+        ' Closing hands back nothing, though the first row was selected on load.
+        Using dialog As New Evat_TokenSelect With {._CustomerTaxCode = BuyerTax}
+            WhenShown(Function(f) f Is dialog, Sub(f) dialog.Cmd_Close.PerformClick())
+            dialog.ShowDialog()
+            Assert.Equal({"", ""}, {dialog._taxCode, Funtion.selectedTokenSerialNumber})
+            Assert.Null(dialog._selectedToken)
+        End Using
     End Sub
 End Class

@@ -45,7 +45,7 @@ Public Class HelperTests
         Assert.Equal("Mười lăm đồng.", SpeakVND(15))
         Assert.Equal("Một tỷ đồng.", SpeakVND(1000000000))
         Assert.Equal("Không USD.", SpeakVND(0, "USD"))
-        Assert.Equal("Ha Noi, Đa Nang, duong", TiengVietKhongDau("Hà Nội, Đà Nẵng, đường"))
+        Assert.Equal("Ha Noi, Da Nang, duong", TiengVietKhongDau("Hà Nội, Đà Nẵng, đường"))
         Assert.Equal("H? N?i", UnicodeToAscii("Hà Nội"))
     End Sub
 
@@ -77,7 +77,7 @@ Public Class HelperTests
         Assert.Equal("a.xml", GetFileName("C:\inv\a.xml"))
         Assert.Equal("", retString(DBNull.Value))
         Assert.Equal(0.0, retNumeric("x"))
-        Assert.Equal(-1.0, retBoolean("1"))
+        Assert.Equal({"True", "True"}, {CStr(retBoolean("1")), CStr(retBoolean("True"))})
         Assert.Equal(1.0, retNumericOfBoolvalue(True))
         Assert.Equal(1234.5, retNumericOfString("1.234,5", ",", "."))
         Assert.Equal("1234.5", retNumericToString(1234.5))
@@ -167,6 +167,9 @@ Public Class HelperTests
         Cfg_Set("TaxCode", "0309876543")
         Assert.Equal("0309876543", Cfg_Get("TAXCODE"))
         Assert.Equal({"TaxCode=0309876543"}, File.ReadAllLines(cfg))
+        Cfg_Set("key", "a2V5==")
+        Assert.Equal({"TaxCode=0309876543", "key=a2V5=="}, File.ReadAllLines(cfg))
+        Assert.Equal("a2V5==", Cfg_Get("key"))
         File.Delete(cfg)
     End Sub
 

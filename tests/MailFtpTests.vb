@@ -96,6 +96,7 @@ Public Class MailFtpTests
         Dim unsigned As String = SeedInvoice()
         Assert.True(EVAT_MailSend("O" & unsigned, "", False, Funtion.strCn_EVAT, Funtion.strCn_PVAT))
         WaitForMail("0000000_preview_mail.pdf", "HÓA ĐƠN XEM TRƯỚC - Công ty Bán")
+        Assert.False(File.Exists(Path.Combine(ProgramFolder, "EVAT", "Template", "S" & unsigned & ".xslt")))
         Assert.False(Query("select IsMail from Evat_Invoices where OID = 'O" & unsigned & "'")("IsMail"))
     End Sub
 
