@@ -148,7 +148,6 @@ Module Util
         If String.IsNullOrWhiteSpace(input) Then Return False
         input = input.Replace("-", "").Replace("_", "").Replace(" ", "")
         If input.Length <> 10 And input.Length <> 13 Then Return False
-        Dim n As Double = 0
         If Regex.IsMatch(input, "^[0-9]+$") Then
             Return True
         Else
