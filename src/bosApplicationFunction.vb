@@ -181,7 +181,7 @@ Module bosApplicationFunction
                     fileUploadPath = iPath
                     request1.Method = Net.WebRequestMethods.Ftp.MakeDirectory
                     request1.GetResponse()
-                Catch generatedExceptionName As Exception
+                Catch ex As Exception
 
                 End Try
 
@@ -195,7 +195,7 @@ Module bosApplicationFunction
                     fileUploadPath = iPathYear
                     request2.Method = Net.WebRequestMethods.Ftp.MakeDirectory
                     request2.GetResponse()
-                Catch generatedExceptionName As Exception
+                Catch ex As Exception
 
                 End Try
 
@@ -209,7 +209,7 @@ Module bosApplicationFunction
                     fileUploadPath = iPathMonth
                     request3.Method = Net.WebRequestMethods.Ftp.MakeDirectory
                     request3.GetResponse()
-                Catch generatedExceptionName As Exception
+                Catch ex As Exception
                 End Try
             End If
 
