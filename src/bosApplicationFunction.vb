@@ -40,7 +40,7 @@ Module bosApplicationFunction
     Public Function EVAT_PdfFileOfInnerHtml(ByRef pdfFile As String, ByRef pdfBytes As Object, Optional ByVal InvoiceHtml As String = "", Optional ByVal isOpenFile As Boolean = False) As Boolean
         Dim rtn As Boolean = False
         Dim converter As New SelectPdf.HtmlToPdf()
-        Dim oldPdf As SelectPdf.PdfDocument = Nothing
+        Dim doc As SelectPdf.PdfDocument = Nothing
 
         Try
             ' The old file is removed first, so a failed conversion never leaves a stale PDF under
@@ -49,31 +49,26 @@ Module bosApplicationFunction
                 File.Delete(pdfFile)
             End If
 
-            Dim htmlTocovert As String = InvoiceHtml
-
-            Dim pagesize As SelectPdf.PdfPageSize = SelectPdf.PdfPageSize.A4
-            Dim pageOrientation As SelectPdf.PdfPageOrientation = SelectPdf.PdfPageOrientation.Portrait
             ' HTML is laid out 900 pixels wide and fitted onto portrait A4 with margins of 20. The
             ' same options appear in EVAT_PdfDocOfInnerHtml and EVAT_PdfFileOfHtmlFile, so change
             ' them together or the outputs differ.
-            Dim WebPageWidth As Integer = 900
-            converter.Options.PdfPageSize = pagesize
-            converter.Options.PdfPageOrientation = pageOrientation
-            converter.Options.WebPageWidth = WebPageWidth
+            converter.Options.PdfPageSize = SelectPdf.PdfPageSize.A4
+            converter.Options.PdfPageOrientation = SelectPdf.PdfPageOrientation.Portrait
+            converter.Options.WebPageWidth = 900
             converter.Options.MarginTop = 20
             converter.Options.MarginLeft = 20
             converter.Options.MarginRight = 20
             converter.Options.MarginBottom = 20
             converter.Options.DisplayHeader = False
             converter.Options.DisplayFooter = False
-            oldPdf = converter.ConvertHtmlString(htmlTocovert)
+            doc = converter.ConvertHtmlString(InvoiceHtml)
 
-            pdfBytes = oldPdf.Save()
+            pdfBytes = doc.Save()
 
 
 
             ' The bytes are taken before Close, which releases the document.
-            oldPdf.Close()
+            doc.Close()
 
             If Not pdfFile.Trim() = "" Then
                 Dim newFile As FileStream = New FileStream(pdfFile, FileMode.Create, FileAccess.Write)
@@ -101,23 +96,17 @@ Module bosApplicationFunction
     ''' caller must Close. Header and footer are left at the converter's defaults.
     ''' </summary>
     Public Function EVAT_PdfDocOfInnerHtml(ByRef pdfFile As String, ByRef pdfBytes As Object, Optional ByVal InvoiceHtml As String = "") As SelectPdf.PdfDocument
-        Dim htmlTocovert As String = InvoiceHtml
-
-        Dim pagesize As SelectPdf.PdfPageSize = SelectPdf.PdfPageSize.A4
-        Dim pageOrientation As SelectPdf.PdfPageOrientation = SelectPdf.PdfPageOrientation.Portrait
-        Dim WebPageWidth As Integer = 900
-
         Dim converter As New SelectPdf.HtmlToPdf()
 
-        converter.Options.PdfPageSize = pagesize
-        converter.Options.PdfPageOrientation = pageOrientation
-        converter.Options.WebPageWidth = WebPageWidth
+        converter.Options.PdfPageSize = SelectPdf.PdfPageSize.A4
+        converter.Options.PdfPageOrientation = SelectPdf.PdfPageOrientation.Portrait
+        converter.Options.WebPageWidth = 900
         converter.Options.MarginTop = 20
         converter.Options.MarginLeft = 20
         converter.Options.MarginRight = 20
         converter.Options.MarginBottom = 20
 
-        Dim doc As SelectPdf.PdfDocument = converter.ConvertHtmlString(htmlTocovert)
+        Dim doc As SelectPdf.PdfDocument = converter.ConvertHtmlString(InvoiceHtml)
 
         Return doc
     End Function
@@ -131,12 +120,9 @@ Module bosApplicationFunction
             If System.IO.File.Exists(PathHtml) Then
 
                 Dim converter As New SelectPdf.HtmlToPdf()
-                Dim pagesize As SelectPdf.PdfPageSize = SelectPdf.PdfPageSize.A4
-                Dim pageOrientation As SelectPdf.PdfPageOrientation = SelectPdf.PdfPageOrientation.Portrait
-                Dim WebPageWidth As Integer = 900
-                converter.Options.PdfPageSize = pagesize
-                converter.Options.PdfPageOrientation = pageOrientation
-                converter.Options.WebPageWidth = WebPageWidth
+                converter.Options.PdfPageSize = SelectPdf.PdfPageSize.A4
+                converter.Options.PdfPageOrientation = SelectPdf.PdfPageOrientation.Portrait
+                converter.Options.WebPageWidth = 900
                 converter.Options.MarginTop = 20
                 converter.Options.MarginLeft = 20
                 converter.Options.MarginRight = 20
