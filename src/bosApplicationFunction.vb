@@ -257,12 +257,11 @@ Module bosApplicationFunction
     ''' <summary>
     ''' Marks an invoice converted after re-signing it with CONVERTED status. If re-signing fails,
     ''' the range and invoice flags are reset to not converted and the description is cleared.
-    ''' SampleNo here holds the invcCode column.
     ''' </summary>
     Public Function EVAT_Convert(_OID As String, ByVal descripChange As String, Optional ByVal signerToken As SignTokenEx = Nothing) As Boolean
         Dim sql As String = ""
         Dim SampleID As String = ""
-        Dim SampleNo As String = ""
+        Dim InvcCode As String = ""
         Dim InvcSign As String = ""
         Dim InvcDate As DateTime = Now()
         Dim CourseType As String = ""
@@ -282,18 +281,18 @@ Module bosApplicationFunction
         End If
 
         SampleID = retString(ds.Tables(0).Rows(0)("SampleID"))
-        SampleNo = retString(ds.Tables(0).Rows(0)("invcCode"))
+        InvcCode = retString(ds.Tables(0).Rows(0)("invcCode"))
         InvcSign = retString(ds.Tables(0).Rows(0)("InvcSign"))
         InvcDate = ds.Tables(0).Rows(0)("InvcDate")
         CmpnID = retString(ds.Tables(0).Rows(0)("CmpnID"))
         CustomerID = retString(ds.Tables(0).Rows(0)("CustomerID"))
         If EVAT_ReSign(_OID, _InvoiceHtml, _InvoiceXslt, _InvoiceXml, ServiceType.Convert, descripChange, signerToken) Then
-            sql = "  Update  Evat_Sample_Range set SampleActive = 1, Invc_IsConvert = 1, Invc_DescripConvert = N'" & SqlQuote(descripChange) & "' where SampleID = '" & SqlQuote(SampleID) & "' and SampleNo = '" & SqlQuote(SampleNo) & "'" & vbCr
+            sql = "  Update  Evat_Sample_Range set SampleActive = 1, Invc_IsConvert = 1, Invc_DescripConvert = N'" & SqlQuote(descripChange) & "' where SampleID = '" & SqlQuote(SampleID) & "' and SampleNo = '" & SqlQuote(InvcCode) & "'" & vbCr
             sql &= " Update  Evat_Invoices set Invc_Convert = 1 where OID = '" & SqlQuote(_OID) & "'"
             ConnectSQL_SR.setData(sql, Funtion.strCn_EVAT, True)
             Return True
         Else
-            sql = " Update Evat_Sample_Range set SampleActive = 1, Invc_IsConvert = 0, Invc_DescripConvert = N'' where SampleID = '" & SqlQuote(SampleID) & "' and SampleNo = '" & SqlQuote(SampleNo) & "'" & vbCr
+            sql = " Update Evat_Sample_Range set SampleActive = 1, Invc_IsConvert = 0, Invc_DescripConvert = N'' where SampleID = '" & SqlQuote(SampleID) & "' and SampleNo = '" & SqlQuote(InvcCode) & "'" & vbCr
             sql &= "Update Evat_Invoices set Invc_Convert = 0 where OID = '" & SqlQuote(_OID) & "'"
             ConnectSQL_SR.setData(sql, Funtion.strCn_EVAT, True)
             Return False
@@ -322,9 +321,9 @@ Module bosApplicationFunction
     ''' </summary>
     Public Function EVAT_ReSign(ByVal oid As String, ByRef oldinvoiceHtml As String, ByRef oldinvoiceXslt As String, ByRef oldinvoiceXml As String, Optional ByVal RequestServType As Int16 = ServiceType.Raw, Optional ByVal descripChange As String = "", Optional ByVal signerToken As SignTokenEx = Nothing) As Boolean
         Dim _MyInvoice As New EInvoiceEx
-        Dim _sampleOID As String = ""
         Dim _SampleID As String = ""
-        Dim _SampleNo As String = ""
+        Dim _InvcCode As String = ""
+        Dim _InvcSign As String = ""
         Dim _CourseType As String
         Dim _CmpnID As String = ""
         Dim _ReferenNo As String = ""
@@ -351,11 +350,9 @@ Module bosApplicationFunction
         ' Tạo thư mục gốc lưu tập tin Hóa đơn ở vị trí thực thi của ứng dụng
         _MyInvoice.rootStoreFolder = IO.Path.Combine(IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "EVAT")
 
-        ' _sampleOID holds the sampleID column, _SampleID holds invcCode and _SampleNo holds
-        ' InvcSign. The cancel update below depends on this mapping.
-        _sampleOID = ds.Tables(0).Rows(0)("sampleID")
-        _SampleID = retString(ds.Tables(0).Rows(0)("invcCode"))
-        _SampleNo = retString(ds.Tables(0).Rows(0)("InvcSign"))
+        _SampleID = ds.Tables(0).Rows(0)("sampleID")
+        _InvcCode = retString(ds.Tables(0).Rows(0)("invcCode"))
+        _InvcSign = retString(ds.Tables(0).Rows(0)("InvcSign"))
         _InvcDate = ds.Tables(0).Rows(0)("InvcDate")
         _CourseType = retString(ds.Tables(0).Rows(0)("CourseType"))
         _CmpnID = retString(ds.Tables(0).Rows(0)("CmpnID"))
@@ -368,7 +365,7 @@ Module bosApplicationFunction
         If dt Is Nothing Then
             Return False
         Else
-            dt.DefaultView.RowFilter = "SampleID = '" & _sampleOID & "'"
+            dt.DefaultView.RowFilter = "SampleID = '" & _SampleID & "'"
             If (dt.DefaultView.Count > 0) Then
                 IsSignServer = (retBoolean(dt.DefaultView(0)("IsSignServer")) <> 0)
                 IsMailServer = (retBoolean(dt.DefaultView(0)("IsMailServer")) <> 0)
@@ -430,7 +427,7 @@ Module bosApplicationFunction
                     ' and the invoice row, with today as cancel date in yyyy-MM-dd. These updates
                     ' are not run here; EVAT_ContentPublic puts them ahead of the content call in
                     ' its batch.
-                    stringPublic &= " Update Evat_Sample_Range set SampleActive = 1, Invc_IsDelete = 1, Invc_DescripDelete = N'" & SqlQuote(descripChange) & "' where SampleID = '" & SqlQuote(_sampleOID) & "' and SampleNo = '" & SqlQuote(_SampleID) & "'" & vbCr
+                    stringPublic &= " Update Evat_Sample_Range set SampleActive = 1, Invc_IsDelete = 1, Invc_DescripDelete = N'" & SqlQuote(descripChange) & "' where SampleID = '" & SqlQuote(_SampleID) & "' and SampleNo = '" & SqlQuote(_InvcCode) & "'" & vbCr
                     stringPublic &= " Update Evat_Invoices set Invc_IsDelete = 1, Invc_CancelDate='" & DateReturn.ToString("yyyy-MM-dd") & "' where OID = '" & SqlQuote(oid) & "'"
                 End If
 
@@ -467,7 +464,7 @@ Module bosApplicationFunction
         Dim _InvoiceXslt As String = ""
         Dim _InvoiceHtml As String = ""
         Dim DateCacel As DateTime = DateTime.Now
-        Dim _sample_No As String = ""
+        Dim _invc_Code As String = ""
         Dim _Sample_ID As String = ""
         Dim _invc_sign As String = ""
         Dim _Cmpn_ID As String = ""
@@ -477,7 +474,7 @@ Module bosApplicationFunction
             Return RST
         End If
         _Sample_ID = retString(ds.Tables(0).Rows(0)("SampleID"))
-        _sample_No = retString(ds.Tables(0).Rows(0)("invcCode"))
+        _invc_Code = retString(ds.Tables(0).Rows(0)("invcCode"))
         _invc_sign = retString(ds.Tables(0).Rows(0)("InvcSign"))
         _Cmpn_ID = retString(ds.Tables(0).Rows(0)("CmpnID"))
 
@@ -588,44 +585,44 @@ Module bosApplicationFunction
     ''' Fills Evat_InvoiceXml and Evat_InvoiceHtml from one of three sources: the stored zip bytes,
     ''' XML already in memory (which is then republished), or the signed files on disk or FTP.
     ''' </summary>
-    Public Sub EVAT_Content(ByVal pXslfile As String, ByVal pXlmfile As String, ByRef _pInvoice As EInvoiceEx)
+    Public Sub EVAT_Content(ByVal pXslfile As String, ByVal pXmlfile As String, ByRef _pInvoice As EInvoiceEx)
 
 
         Dim _InvoiceXml As String = ""
         ' Every "xml" in the path becomes "zip", so "Xsigned.xml" becomes "Xsigned.zip".
-        Dim _InvoiceEncrypt As String = pXlmfile.Replace("xml", "zip")
+        Dim _InvoiceZip As String = pXmlfile.Replace("xml", "zip")
         ' yêu cầu tải Template
 
         EVAT_TemplateExecute(_pInvoice, pXslfile)
 
         ' EVAT_TemplateExecute above must run first, because the transform below loads pXslfile.
         If Not IsDBNull(_pInvoice.Evat_InvcContent) AndAlso _pInvoice.Evat_InvcContent IsNot Nothing AndAlso _pInvoice.Evat_InvoiceXml = "" Then
-            Dim newFile As FileStream = New FileStream(_InvoiceEncrypt, FileMode.Create, FileAccess.Write)
+            Dim newFile As FileStream = New FileStream(_InvoiceZip, FileMode.Create, FileAccess.Write)
             newFile.Write(_pInvoice.Evat_InvcContent, 0, Convert.ToInt32(_pInvoice.Evat_InvcContent.Length))
             newFile.Close()
-            ' The extract is expected to recreate pXlmfile. When it does not, Xml and Html stay
+            ' The extract is expected to recreate pXmlfile. When it does not, Xml and Html stay
             ' empty.
-            Call ExtractZipFile(_InvoiceEncrypt, "")
-            If File.Exists(pXlmfile) Then
-                _pInvoice.Evat_InvoiceXml = File.ReadAllText(pXlmfile)
-                My.Computer.FileSystem.DeleteFile(_InvoiceEncrypt)
+            Call ExtractZipFile(_InvoiceZip, "")
+            If File.Exists(pXmlfile) Then
+                _pInvoice.Evat_InvoiceXml = File.ReadAllText(pXmlfile)
+                My.Computer.FileSystem.DeleteFile(_InvoiceZip)
                 Dim doc As Xml.Xsl.XslCompiledTransform = New Xml.Xsl.XslCompiledTransform()
                 Dim xsltArgs As Xml.Xsl.XsltArgumentList = New Xml.Xsl.XsltArgumentList()
                 doc.Load(pXslfile)
-                Dim resultStringWriter As StringBuilder = New StringBuilder()
-                Dim resultWriter As StringWriter = New StringWriter(resultStringWriter)
-                Dim resultReader As Xml.XmlReader = System.Xml.XmlReader.Create(pXlmfile)
+                Dim resultBuilder As StringBuilder = New StringBuilder()
+                Dim resultWriter As StringWriter = New StringWriter(resultBuilder)
+                Dim resultReader As Xml.XmlReader = System.Xml.XmlReader.Create(pXmlfile)
                 doc.Transform(resultReader, xsltArgs, resultWriter)
 
-                _pInvoice.Evat_InvoiceHtml = resultStringWriter.ToString
+                _pInvoice.Evat_InvoiceHtml = resultBuilder.ToString
 
                 ' The HTML is written next to the XML under the same name, which is the signedHtml
                 ' path that EVAT_MailSend checks.
-                System.IO.File.WriteAllText(pXlmfile.Replace(".xml", ".html"), _pInvoice.Evat_InvoiceHtml)
+                System.IO.File.WriteAllText(pXmlfile.Replace(".xml", ".html"), _pInvoice.Evat_InvoiceHtml)
 
 
                 resultWriter.Close()
-                resultStringWriter.Clear()
+                resultBuilder.Clear()
                 resultReader.Close()
 
             End If
@@ -633,11 +630,11 @@ Module bosApplicationFunction
             ' When the XML is already in memory, the files are rewritten, re-zipped and published
             ' again with no extra SQL and no token serial.
             If _pInvoice.Evat_InvoiceXml.Trim() <> "" Then
-                System.IO.File.WriteAllText(pXlmfile, _pInvoice.Evat_InvoiceXml)
-                System.IO.File.WriteAllText(pXlmfile.Replace(".xml", ".html"), _pInvoice.Evat_InvoiceHtml)
-                CompressFile(pXlmfile, pXlmfile.Replace(".xml", ".zip"), "")
-                _pInvoice.Evat_InvcContent = System.IO.File.ReadAllBytes(pXlmfile.Replace(".xml", ".zip"))
-                My.Computer.FileSystem.DeleteFile(pXlmfile.Replace(".xml", ".zip"))
+                System.IO.File.WriteAllText(pXmlfile, _pInvoice.Evat_InvoiceXml)
+                System.IO.File.WriteAllText(pXmlfile.Replace(".xml", ".html"), _pInvoice.Evat_InvoiceHtml)
+                CompressFile(pXmlfile, pXmlfile.Replace(".xml", ".zip"), "")
+                _pInvoice.Evat_InvcContent = System.IO.File.ReadAllBytes(pXmlfile.Replace(".xml", ".zip"))
+                My.Computer.FileSystem.DeleteFile(pXmlfile.Replace(".xml", ".zip"))
                 EVAT_ContentPublic(_pInvoice, "", "")
             Else
                 If _pInvoice.IsSigned = True Then
@@ -646,16 +643,16 @@ Module bosApplicationFunction
                     Dim storeName As String = _pInvoice.CreateStoreName()
                     Dim fileStore As String = IO.Path.Combine(IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "EVAT", _pInvoice.MerchantInfo.Evat_MerchantID, _pInvoice.Evat_SampleID, storeName)
                     ' kiem tra tap tin hoa don xml, html con hay khong truoc khi download lai tu ftp
-                    If (IO.File.Exists(pXlmfile.Replace(".xml", ".html")) AndAlso IO.File.Exists(pXlmfile)) Then
-                        _pInvoice.Evat_InvoiceHtml = IO.File.ReadAllText(pXlmfile.Replace(".xml", ".html"))
-                        _pInvoice.Evat_InvoiceXml = IO.File.ReadAllText(pXlmfile)
+                    If (IO.File.Exists(pXmlfile.Replace(".xml", ".html")) AndAlso IO.File.Exists(pXmlfile)) Then
+                        _pInvoice.Evat_InvoiceHtml = IO.File.ReadAllText(pXmlfile.Replace(".xml", ".html"))
+                        _pInvoice.Evat_InvoiceXml = IO.File.ReadAllText(pXmlfile)
                     Else
                         Dim downloadUrl As String = UrlCombineLib.UrlCombine.Combine(_pInvoice.ftpConfig.Evat_UploadAddress, _pInvoice.MerchantInfo.Evat_MerchantID, _pInvoice.Evat_SampleID, storeName)
                         ' bo sung download 
                         If (_pInvoice.ftpConfig.Evat_UploadAddress <> "") Then
                             If (DownloadAll(_pInvoice.ftpConfig.Evat_UserUpload, _pInvoice.ftpConfig.Evat_PassUpload, downloadUrl, fileStore)) Then
-                                _pInvoice.Evat_InvoiceHtml = IO.File.ReadAllText(pXlmfile.Replace(".xml", ".html"))
-                                _pInvoice.Evat_InvoiceXml = IO.File.ReadAllText(pXlmfile)
+                                _pInvoice.Evat_InvoiceHtml = IO.File.ReadAllText(pXmlfile.Replace(".xml", ".html"))
+                                _pInvoice.Evat_InvoiceXml = IO.File.ReadAllText(pXmlfile)
                             End If
                         End If
 
@@ -1001,11 +998,11 @@ Module bosApplicationFunction
 
 
                 End If
-                ' Tạo tập tin và ghi nội dung lưu lại. đăt tên là pXlmfile
+                ' Tạo tập tin và ghi nội dung lưu lại. đăt tên là pXmlfile
                 Dim _InvoiceXmlTempPath As String = ""
                 Dim _InvoiceXmlTempPath_Sign As String = ""
                 Dim _InvoiceSignedXslt As String = ""
-                Dim _InvoiceHmtlTempPath As String = ""
+                Dim _InvoiceHtmlTempPath As String = ""
                 Dim _invoicePdfTempPath As String = ""
 
                 Try
@@ -1031,7 +1028,7 @@ Module bosApplicationFunction
                     _InvoiceXmlTempPath = IO.Path.Combine(_Path2Temp, _storeName & ".xml")
                     _InvoiceXmlTempPath_Sign = IO.Path.Combine(_Path2Temp, _storeName & "signed.xml")
                     _InvoiceSignedXslt = IO.Path.Combine(_Path2Temp, _storeName & "signed.xslt")
-                    _InvoiceHmtlTempPath = IO.Path.Combine(_Path2Temp, _storeName & "signed.html")
+                    _InvoiceHtmlTempPath = IO.Path.Combine(_Path2Temp, _storeName & "signed.html")
                     _invoicePdfTempPath = IO.Path.Combine(_Path2Temp, _storeName & "signed.pdf")
 
                     ' The XML is built with PREPARE status here. EVAT_ReSign rebuilds it with
@@ -1115,7 +1112,7 @@ Module bosApplicationFunction
                 ' Only the unsigned intermediates are deleted, since "Xsigned.html" maps to
                 ' "X.html" and so on. The signed files stay in the store folder.
                 Try
-                    System.IO.File.Delete(_InvoiceHmtlTempPath.Replace("signed.html", ".html"))
+                    System.IO.File.Delete(_InvoiceHtmlTempPath.Replace("signed.html", ".html"))
                     System.IO.File.Delete(_InvoiceSignedXslt.Replace("signed.xslt", ".xslt"))
                     System.IO.File.Delete(_InvoiceXmlTempPath_Sign.Replace("signed.xml", ".xml"))
                     System.IO.File.Delete(_invoicePdfTempPath.Replace("signed.pdf", ".pdf"))
@@ -1752,7 +1749,7 @@ Module bosApplicationFunction
         Dim ChuSo As String = ""
         Dim bChuc As Boolean
         Dim bDonVi As Boolean
-        Dim g_sTam As String = sSoTien
+        Dim sGroup As String = sSoTien
         Dim Chu() As String = {"không ", "một ", "hai ", "ba ", "bốn ", "năm ", "sáu ", "bảy ", "tám ", "chín "}
 
         If sSoTien.Length = 3 Then
@@ -1785,7 +1782,7 @@ Module bosApplicationFunction
             ' A 5 after a tens word becomes "lăm". A one-digit group, which only the leading group
             ' can be, keeps "năm", and a 5 after "lẻ" also stays "năm".
             If Left(sSoTien, 1) = 5 And bChuc = False Then
-                If g_sTam.Length = 1 Then
+                If sGroup.Length = 1 Then
                     ChuSo = ChuSo & "năm "
                 Else
                     ChuSo = ChuSo & "lăm "
