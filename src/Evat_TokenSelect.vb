@@ -22,15 +22,15 @@ Public Class Evat_TokenSelect
     End Sub
 
 
-    Private Sub Evat_InfoSign_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub Evat_TokenSelect_Load(sender As Object, e As EventArgs) Handles Me.Load
 
 
-        Dim tmp As New SignTokenEx
+        Dim signToken As New SignTokenEx
         If Not String.IsNullOrEmpty(_CustomerTaxCode) Then
 
             ' When a customer tax code is given, only that merchant's certificates are listed.
             ' Otherwise LoadToken supplies the table.
-            Dim _x509Certificate2Collection As X509Certificate2Collection = tmp.GetAllTokenOfMerchant(_CustomerTaxCode)
+            Dim certificates As X509Certificate2Collection = signToken.GetAllTokenOfMerchant(_CustomerTaxCode)
             Dim tokenTable As New DataTable
             tokenTable.Columns.Add("SubjectToken", GetType(String))
             tokenTable.Columns.Add("NotAfterDateToken", GetType(String))
@@ -39,8 +39,8 @@ Public Class Evat_TokenSelect
             tokenTable.Columns.Add("SubjectName", GetType(String))
             tokenTable.Columns.Add("TokenFile", GetType(String))
             tokenTable.Columns.Add("TokenRawData", GetType(String))
-            If _x509Certificate2Collection IsNot Nothing Then   'CÓ CKS
-                For Each x As X509Certificate2 In _x509Certificate2Collection
+            If certificates IsNot Nothing Then   'CÓ CKS
+                For Each x As X509Certificate2 In certificates
                     ' Dates are stored as text, day first, so the grid sorts them as strings
                     ' rather than as dates.
                     tokenTable.Rows.Add(x.Subject, x.NotAfter.ToString("dd/MM/yyyy HH:mm:ss"), x.NotBefore.ToString("dd/MM/yyyy HH:mm:ss"), x.SerialNumber, x.SubjectName, "", "")
@@ -53,7 +53,7 @@ Public Class Evat_TokenSelect
 
             End If
         Else
-            _tokenList = tmp.LoadToken()
+            _tokenList = signToken.LoadToken()
         End If
 
         If _tokenList IsNot Nothing AndAlso _tokenList.Rows.Count > 0 Then
