@@ -133,7 +133,6 @@ Module Util
     End Function
 
     Public Function IsValidEmailAddress(emails As String()) As Boolean
-        Dim isValid As Boolean = False
         For Each email In emails
             Try
                 Dim addr As New MailAddress(email)
@@ -329,7 +328,6 @@ Module Util
         'PURPOSE : RETURN SAFE STRING DATA IF DBNULL OR INVALID VALUE
         'INPUT : STRING VALUE, DEFAULT STRING INPUT VALUE
         'OUTPUT : CLEAN STRING VALUE OR DEFAULT STR INPUT
-        Dim rValue As String = ""
         If ValStr Is Nothing Then
             Return ""
         Else

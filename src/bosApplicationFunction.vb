@@ -115,7 +115,6 @@ Module bosApplicationFunction
     ''' Errors are swallowed, so a missing PDF is the only sign of failure.
     ''' </summary>
     Public Sub EVAT_PdfFileOfHtmlFile(ByVal PathHtml As String)
-        Dim isSuccess As Boolean = False
         Try
             If System.IO.File.Exists(PathHtml) Then
 
@@ -264,15 +263,12 @@ Module bosApplicationFunction
         Dim InvcCode As String = ""
         Dim InvcSign As String = ""
         Dim InvcDate As DateTime = Now()
-        Dim CourseType As String = ""
         Dim CmpnID As String = ""
-        Dim ms As String = ""
         Dim _InvoiceXml As String = ""
         Dim _InvoiceXslt As String = ""
         Dim _InvoiceHtml As String = ""
         Dim CustomerID As String = ""
 
-        Dim InvcDC_By As String = ""
         'Convert cho Sample mới, lấy thông tin hóa đơn cũ (hóa đơn này được được SẢY RA TỪ)
 
         Dim ds As DataSet = ConnectSQL_SR.getDataDs("exec GetInforVAT '" & SqlQuote(_OID) & "'", Funtion.strCn_EVAT, True)
@@ -458,12 +454,10 @@ Module bosApplicationFunction
     ''' back through signerToken.
     ''' </summary>
     Public Function EVAT_Cancel(ByVal oid As String, ByVal descripChange As String, Optional ByRef signerToken As SignTokenEx = Nothing) As Boolean
-        Dim sql As String = ""
         Dim RST As Boolean = False
         Dim _InvoiceXml As String = ""
         Dim _InvoiceXslt As String = ""
         Dim _InvoiceHtml As String = ""
-        Dim DateCacel As DateTime = DateTime.Now
         Dim _invc_Code As String = ""
         Dim _Sample_ID As String = ""
         Dim _invc_sign As String = ""
@@ -588,7 +582,6 @@ Module bosApplicationFunction
     Public Sub EVAT_Content(ByVal pXslfile As String, ByVal pXmlfile As String, ByRef _pInvoice As EInvoiceEx)
 
 
-        Dim _InvoiceXml As String = ""
         ' Every "xml" in the path becomes "zip", so "Xsigned.xml" becomes "Xsigned.zip".
         Dim _InvoiceZip As String = pXmlfile.Replace("xml", "zip")
         ' yêu cầu tải Template
@@ -680,11 +673,6 @@ Module bosApplicationFunction
         Dim _Cmpn_ID As String = ""
         Dim _Title As String = ""
         Dim _Partner_Name As String = ""
-        Dim _InvoiceXml As String = ""
-        Dim IsPriceBeforVAT As Boolean = False
-        Dim IsGetCodeAfter As Boolean = False
-        Dim IsSignServer As Boolean = False
-        Dim IsMailServer As Boolean = False
 
         Dim ds As DataSet = ConnectSQL_SR.getDataDs("exec GetInforVAT '" & SqlQuote(_OID) & "'", pStrCn_EVAT, True)
 
@@ -708,8 +696,6 @@ Module bosApplicationFunction
         ' them noi dung tuy bien cho nguoi nhan
 
         _Title = retString(ds.Tables(0).Rows(0)("Title"))
-
-        Dim _InvoiceHtml_Store As String = IO.Path.Combine(IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "EVAT", _Cmpn_ID, _SampleID)
 
         ' Tạo đối tượng Hóa đơn từ cấu trúc Table truyền vào
         Dim pInvoice As New EInvoiceEx
@@ -917,7 +903,6 @@ Module bosApplicationFunction
 
         Dim _Path2TempXslt As String = IO.Path.Combine(IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "EVAT", "Template")
 
-        Dim CustomerID As String = ""
         Try
 
 
@@ -1018,9 +1003,6 @@ Module bosApplicationFunction
                         pInvoice.ftpConfig = New EInvoiceFtpConfig(Funtion.Evat_UploadAddress, Funtion.Evat_UserUpload, Funtion.Evat_PassUpload)
                     End If
 
-                    Dim invcEndCodeTo = String.Join("|-", {pInvoice.Evat_SampleID, pInvoice.Evat_InvcCode, pInvoice.Evat_ReferenNo, "Tax", pInvoice.MerchantInfo.Evat_TaxNumber})
-                    Dim pInvcEndCode As String = "x"
-                    Dim pInvcDate As String = "x"
                     Dim _storeName As String = pInvoice.CreateStoreName()
                     _Path2Temp = IO.Path.Combine(IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "EVAT", _Cmpn_ID, _SampleID)
                     _Path2Temp = IO.Path.Combine(_Path2Temp, _storeName)
