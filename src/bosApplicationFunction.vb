@@ -244,7 +244,7 @@ Module bosApplicationFunction
     ''' </summary>
     Public Function EVAT_CheckInfoSample(ByVal MerchantID As String) As DataTable
 
-        Dim dt As New DataTable
+        Dim dt As DataTable
         Dim sql As String = "Exec   EVAT_CheckInfoSample '" & SqlQuote(MerchantID) & "'"
         Try
             dt = ConnectSQL_SR.getDataDs(sql, Funtion.strCn_EVAT, True).Tables(0)
@@ -492,8 +492,7 @@ Module bosApplicationFunction
     ''' when there is no table, no row, or the value is DBNull.
     ''' </summary>
     Public Function dbGetValue_BySQLcommand(ByVal pstrSqlReturn_Valu As String, Optional ByVal strCn As String = "") As Object
-        Dim dtsSqlRtn As New DataSet
-        dtsSqlRtn = ConnectSQL_SR.getDataDs(pstrSqlReturn_Valu, strCn, True)
+        Dim dtsSqlRtn As DataSet = ConnectSQL_SR.getDataDs(pstrSqlReturn_Valu, strCn, True)
         If dtsSqlRtn.Tables.Count > 0 Then
             If dtsSqlRtn.Tables(0).DefaultView.Count > 0 Then
                 If Not IsDBNull(dtsSqlRtn.Tables(0).DefaultView(0).Item("Valu")) Then
@@ -591,7 +590,7 @@ Module bosApplicationFunction
         ' EVAT_TemplateExecute above must run first, because the transform below loads pXslfile.
         If Not IsDBNull(_pInvoice.Evat_InvcContent) AndAlso _pInvoice.Evat_InvcContent IsNot Nothing AndAlso _pInvoice.Evat_InvoiceXml = "" Then
             Dim newFile As FileStream = New FileStream(_InvoiceZip, FileMode.Create, FileAccess.Write)
-            newFile.Write(_pInvoice.Evat_InvcContent, 0, Convert.ToInt32(_pInvoice.Evat_InvcContent.Length))
+            newFile.Write(_pInvoice.Evat_InvcContent, 0, _pInvoice.Evat_InvcContent.Length)
             newFile.Close()
             ' The extract is expected to recreate pXmlfile. When it does not, Xml and Html stay
             ' empty.
@@ -736,8 +735,8 @@ Module bosApplicationFunction
                     ' The title template may hold @Cong_ty_Ban and @So_Hoa_Don. A blank title
                     ' falls back to "HĐĐT:" with code and merchant, and cancelled or deleted
                     ' invoices get a "HÓA ĐƠN XÓA - " prefix.
-                    pTitle = pTitle.ToString.Replace("@Cong_ty_Ban", pInvoice.MerchantInfo.Evat_MerchantName)
-                    pTitle = pTitle.ToString.Replace("@So_Hoa_Don", pInvoice.Evat_InvcCode)
+                    pTitle = pTitle.Replace("@Cong_ty_Ban", pInvoice.MerchantInfo.Evat_MerchantName)
+                    pTitle = pTitle.Replace("@So_Hoa_Don", pInvoice.Evat_InvcCode)
                     If pTitle.Trim() = "" Then
                         pTitle = "HĐĐT:" & pInvoice.Evat_InvcCode & " - " & pInvoice.MerchantInfo.Evat_MerchantName
                     End If
@@ -1182,7 +1181,7 @@ Module bosApplicationFunction
             ' buyerCsID.
             _strSql = " exec [InsertEvatPulic] @CustomerID='" & SqlQuote(invoice.Evat_buyerTaxCode) & "',"
             _strSql = _strSql & vbCrLf & "@CmpnKey=N'" & SqlQuote(invoice.MerchantInfo.Evat_CmpnKey) & "',@CmpnID='" & SqlQuote(invoice.MerchantInfo.Evat_MerchantID) & "', "
-            _strSql = _strSql & vbCrLf & "@CsName=N'" & retString(invoice.Evat_buyerDisplayName).ToString().Replace("'", "''") & "', "
+            _strSql = _strSql & vbCrLf & "@CsName=N'" & retString(invoice.Evat_buyerDisplayName).Replace("'", "''") & "', "
 
             _strSql = _strSql & vbCrLf & "@InvcDate='" & Format(invoice.Evat_InvcDate, "yyyy-MM-dd") & "',@InvcSign='" & SqlQuote(invoice.Evat_InvcSign) & "', "
             _strSql = _strSql & vbCrLf & "@InvcCode='" & SqlQuote(invoice.Evat_InvcCode) & "',@LinkHtml=N'" & SqlQuote(invoice.Evat_FileNameHtml) & "', "
@@ -1276,12 +1275,11 @@ Module bosApplicationFunction
 
         KoDauChuoi = {"a", "A", "O", "E", "U", "I", "Y", "D", "o", "e", "u", "i", "y", "d"}
 
-        Dim TTemp As String = mystr
         Dim TViet As String = ""
         Dim Ki_tu As String
 
-        For i As Integer = 0 To TTemp.Length - 1
-            Ki_tu = TTemp.Substring(i, 1)
+        For i As Integer = 0 To mystr.Length - 1
+            Ki_tu = mystr.Substring(i, 1)
             Dim KoDau = Ki_tu
             For z As Integer = 0 To VietChuoi.Length - 1
                 If VietChuoi(z).IndexOf(Ki_tu) >= 0 Then
