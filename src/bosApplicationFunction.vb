@@ -1670,20 +1670,20 @@ Module bosApplicationFunction
         ' nghìn and 5 triệu. Six entries cover at most 18 digits, and a seventh group has no
         ' entry.
         Dim DonVi() As String = {"", "nghìn ", "triệu ", "tỷ ", "nghìn ", "triệu "}
-        Dim NumLen As String
+        Dim GroupText As String
         Dim ChuoiSo As String = ""
         Dim TmpSoChu As String
         Dim Group As Byte
 
         Do Until SoTien.Equals("")
             If Not SoTien.Length = 0 Then
-                NumLen = getNum(SoTien)
-                SoTien = Left(SoTien, SoTien.Length - NumLen.Length)
-                TmpSoChu = setNum(NumLen)
-                NumLen = TmpSoChu
-                ' A group of three zeros returns "" from setNum, so its unit word is skipped as
+                GroupText = lastGroup(SoTien)
+                SoTien = Left(SoTien, SoTien.Length - GroupText.Length)
+                TmpSoChu = spellGroup(GroupText)
+                GroupText = TmpSoChu
+                ' A group of three zeros returns "" from spellGroup, so its unit word is skipped as
                 ' well. For example, 1000000000 reads "Một tỷ đồng." with no "triệu" or "nghìn".
-                If Not NumLen.Equals("") Then
+                If Not GroupText.Equals("") Then
                     TmpSoChu &= DonVi(Group)
                     ChuoiSo = TmpSoChu & ChuoiSo
                 End If
@@ -1692,7 +1692,7 @@ Module bosApplicationFunction
         Loop
 
         ' Only the first letter is capitalized. LoaiTien is appended with no extra space because
-        ' every word from setNum and DonVi already ends with a space.
+        ' every word from spellGroup and DonVi already ends with a space.
         TmpSoChu = UCase(Left(ChuoiSo, 1))
         If Not ChuoiSo.Trim() = "" Then
             Return SoChu & TmpSoChu & Right(ChuoiSo, Len(ChuoiSo) - 1) & LoaiTien & "."
@@ -1706,11 +1706,11 @@ Module bosApplicationFunction
     ''' Returns the last three digits, or the whole string when it is shorter. Groups are therefore
     ''' cut from the right: "1005000" gives "000", "005" and then "1".
     ''' </summary>
-    Private Function getNum(ByVal sSoTien As String) As String
+    Private Function lastGroup(ByVal sSoTien As String) As String
         If sSoTien.Length >= 3 Then
-            getNum = Right(sSoTien, 3)
+            lastGroup = Right(sSoTien, 3)
         Else
-            getNum = Right(sSoTien, sSoTien.Length)
+            lastGroup = Right(sSoTien, sSoTien.Length)
         End If
     End Function
     Public Function RoundUp(ByVal dblNumber As Double, ByVal dblDivisor As Double) As Integer
@@ -1725,7 +1725,7 @@ Module bosApplicationFunction
     ''' digits are zero. Examples: "005" gives "không trăm lẻ năm ", "015" gives "không trăm mười
     ''' lăm ", "21" gives "hai mươi mốt " and "5" gives "năm ".
     ''' </summary>
-    Private Function setNum(ByVal sSoTien As String) As String
+    Private Function spellGroup(ByVal sSoTien As String) As String
         Dim ChuSo As String = ""
         Dim bChuc As Boolean
         Dim bDonVi As Boolean
